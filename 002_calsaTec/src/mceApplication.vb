@@ -902,7 +902,7 @@ mce_ErrHandler:
                                                         isCloser = eX > startX
                                                 End Select
                                                 If isCloser Then
-                                                    distance = Math.Abs(startY - eY) * Math.Abs(startX - eX)
+                                                    distance = Math.Abs(startY - eY) + Math.Abs(startX - eX)
                                                     If distance < minDistance Then
                                                         minDistance = distance
                                                         nearestID = element.id
