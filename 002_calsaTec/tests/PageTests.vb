@@ -1,43 +1,13 @@
 Imports System.IO
 Imports Xunit
 
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
-' The control joined to the example page as its browser joins it: the window handed over, then the page started.
+' The control's page jobs, on the example page.
+<Collection("Release service")>
 Public Class PageTests
-
-    Private Shared ReadOnly pagePath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "page.xhtml")
-    Private ReadOnly window As New mshtml.HTMLWindow(pagePath)
-    Private ReadOnly page As mshtml.HTMLDocument = window.document
-    Private ReadOnly control As New calsaTec.mceApplication
-    Private ReadOnly output As New StringWriter
-
-    Shared Sub New()
-        ' A registry of the run's own, checked for updates just now, keeps the start off the release service.
-        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()))
-        Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\calsaTec").SetValue("LastTimeChecked", Now)
-    End Sub
+    Inherits ControlOnPage
 
     Public Sub New()
-        Console.SetOut(output)
-        control.SetContainerWindow(window)
-        control.InitializeDocument()
-    End Sub
-
-    Private Function Element(ByVal id As String) As mshtml.HTMLElement
-        Return page.all.item(id)
-    End Function
-
-    Private Function Focused() As String
-        Return page.activeElement.id
-    End Function
-
-    Private Function Source(ByVal id As String) As mshtml.HTMLEventObj
-        Return New mshtml.HTMLEventObj(Element(id), 0)
-    End Function
-
-    Private Sub Key(ByVal keyCode As Integer)
-        control.behavior_KeyDown(New mshtml.HTMLEventObj(page.activeElement, keyCode))
+        Start()
     End Sub
 
     <Fact>
