@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Xunit
 
 ' The control's page jobs, on the example page.
