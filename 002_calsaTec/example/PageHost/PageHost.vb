@@ -11,7 +11,8 @@ Module PageHost
         control.InitializeDocument()
         Dim line As String = Console.ReadLine()
         Do Until line Is Nothing
-            Dim handler As String = Split(line)(0), argument As String = Split(line)(1)
+            Dim words() As String = Split(line)
+            Dim handler As String = words(0), argument As String = words(1)
             If handler = "RemoteEvent" Then
                 control.behavior_RemoteEvent(CLng(argument))
             ElseIf Left(handler, 3) = "Key" Then
