@@ -8,7 +8,7 @@ Public Class Installer1
     Inherits System.Configuration.Install.Installer
 
 #Region " Designer Code "
-    Private Declare Auto Function SHAddToRecentDocs Lib "Shell32.dll" (ByVal dwflags As Int64, ByVal dwdata As String) As Int64
+    Private Declare Unicode Sub SHAddToRecentDocs Lib "Shell32.dll" (ByVal dwflags As Int32, ByVal dwdata As String)
     Public Sub New()
         MyBase.New()
 
@@ -94,9 +94,10 @@ Public Class Installer1
         Dim strDoc As String = strWhere + "calsaTec.mcl"
         'SHAddToRecentDocs will add the application to the user's Start menu
         Try
-            ' Any return value is ignored. Success only shows as a link appearing in the Recent
+            ' The shell returns nothing. Success only shows as a link appearing in the Recent
             ' folder.
-            SHAddToRecentDocs(2, strDoc)
+            SHAddToRecentDocs(3, strDoc)
+            SHAddToRecentDocs(3, strWhere + "calsaTec-news.mcl")
         Catch caught As Exception
 
         End Try

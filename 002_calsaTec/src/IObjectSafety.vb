@@ -9,6 +9,6 @@ Friend Interface IObjectSafety
     ''' ComImport with this GUID binds to the COM IObjectSafety interface, whose vtable follows
     ''' declaration order, so keep members in this order.
     ''' </summary>
-    Sub GetInterfaceSafetyOptions(ByVal riid As Long, ByVal pdwSupportedOptions As Long, ByVal pdwEnabledOptions As Long)
-    Sub SetInterfaceSafetyOptions(ByVal riid As Long, ByVal dwOptionsSetMask As Long, ByVal dwEnabledOptions As Long)
+    Sub GetInterfaceSafetyOptions(ByRef riid As Guid, ByRef pdwSupportedOptions As Integer, ByRef pdwEnabledOptions As Integer)
+    Sub SetInterfaceSafetyOptions(ByRef riid As Guid, ByVal dwOptionsSetMask As Integer, ByVal dwEnabledOptions As Integer)
 End Interface

@@ -167,7 +167,6 @@ Public Class mceApplication : Implements IObjectSafety
         'New code to get custom sounds for this html page
         If Not IsDBNull(mceWindow.document.body.currentstyle.getAttribute("focussound")) Then
             mce_focusSound = mce_currentpath + mceWindow.document.body.currentstyle.getAttribute("focussound")
-            MsgBox(mce_focusSound)
         End If
         If Not IsDBNull(mceWindow.document.body.currentstyle.getAttribute("selectsound")) Then
             mce_selectSound = mce_currentpath + mceWindow.document.body.currentstyle.getAttribute("selectsound")
@@ -276,13 +275,17 @@ Public Class mceApplication : Implements IObjectSafety
 
         Dim d As Object
 
-        ' Check for updates once a day if user is connected to the internet
-        RegKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\calsaTec", True)
-        If RegKey Is Nothing Then
-            regKeysoftwareCurrent = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE", True)
-            RegKey = regKeysoftwareCurrent.CreateSubKey("calsaTec")
-            regKeysoftwareCurrent.Close()
-        End If
+        ' Check for updates once a day if user is connected to the internet and may write the machine's settings
+        Try
+            RegKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\calsaTec", True)
+            If RegKey Is Nothing Then
+                regKeysoftwareCurrent = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE", True)
+                RegKey = regKeysoftwareCurrent.CreateSubKey("calsaTec")
+                regKeysoftwareCurrent.Close()
+            End If
+        Catch
+            Exit Sub
+        End Try
         d = RegKey.GetValue("LastTimeChecked", Now.AddDays(-2))
 
         If d < Now.AddDays(-1) Then
@@ -312,7 +315,12 @@ Public Class mceApplication : Implements IObjectSafety
         InstalledVersion = RegKey.GetValue("InstalledVersion", "0.2")
         Dim WebServiceVersion As Object
 
-        WebServiceVersion = instance.EndcalsaTecRelease(ar)
+        Try
+            WebServiceVersion = instance.EndcalsaTecRelease(ar)
+        Catch
+            RegKey.Close()
+            Exit Sub
+        End Try
 
         RegKey.SetValue("WebVersion", WebServiceVersion)
         RegKey.SetValue("InstalledVersion", InstalledVersion)
@@ -324,9 +332,8 @@ Public Class mceApplication : Implements IObjectSafety
                 MsgBox(er.Message)
             End Try
 
-            RegKey.Close()
-
         End If
+        RegKey.Close()
 
     End Sub
 
@@ -464,7 +471,7 @@ mce_ErrHandler:
         On Error GoTo mce_ErrHandler
         '</ctr.calsaTecRemove>
 
-        Dim scopeElement As mshtml.IHTMLElement2
+        Dim scopeElement As Object
         scopeElement = mceWindow.document.all.item(Elementid)
 
         Select Case TagName(scopeElement)
@@ -503,9 +510,8 @@ mce_ErrHandler:
                     Else
                         scopeElement.setAttribute("mceselected", "true")
                     End If
+                    SetIfNotNull(scopeElement.className, scopeElement.getAttribute("classfocus"))
                     If NotNull(.mceSelected) = "true" Then
-                        SetIfNotNull(scopeElement.className, scopeElement.getAttribute("classfocus"))
-
                         SetIfNotNull(scopeElement.className, scopeElement.getAttribute("classfocusselected"))
 
                         If Not IsDBNull(scopeElement.getAttribute("onselect")) Then
@@ -940,7 +946,7 @@ mce_ErrHandler:
 
         Dim curelement
         Dim result
-        result = element.style.pixelLeft
+        result = element.offsetLeft
 
         If IsDBNull(element.offsetParent) Then
             Return 0
@@ -1108,11 +1114,11 @@ mce_ErrHandler:
 
 #Region "Object Safety"
 
-    Private Sub GetInterfaceSafetyOptions(ByVal riid As Long, ByVal pdwSupportedOptions As Long, ByVal pdwEnabledOptions As Long) Implements IObjectSafety.GetInterfaceSafetyOptions
+    Private Sub GetInterfaceSafetyOptions(ByRef riid As Guid, ByRef pdwSupportedOptions As Integer, ByRef pdwEnabledOptions As Integer) Implements IObjectSafety.GetInterfaceSafetyOptions
 
     End Sub
 
-    Private Sub SetInterfaceSafetyOptions(ByVal riid As Long, ByVal dwOptionsSetMask As Long, ByVal dwEnabledOptions As Long) Implements IObjectSafety.SetInterfaceSafetyOptions
+    Private Sub SetInterfaceSafetyOptions(ByRef riid As Guid, ByVal dwOptionsSetMask As Integer, ByVal dwEnabledOptions As Integer) Implements IObjectSafety.SetInterfaceSafetyOptions
 
     End Sub
 

@@ -1,3 +1,4 @@
+Imports System.IO
 Imports Xunit
 
 ' The control's page jobs, on the example page.
@@ -54,9 +55,11 @@ Public Class PageTests
 
         control.behavior_Click(Source("repeat"))
         Assert.Equal("true", Element("repeat").getAttribute("mceselected"))
+        Assert.Equal("mcecheckbox mceCheckboxFocusSelected", Element("repeat").className)
         Assert.Contains("execScript vbscript: RepeatOn", output.ToString())
         control.behavior_Click(Source("repeat"))
         Assert.Equal("false", Element("repeat").getAttribute("mceselected"))
+        Assert.Equal("mcecheckbox mceCheckboxFocus", Element("repeat").className)
     End Sub
 
     <Fact>
@@ -127,19 +130,44 @@ Public Class PageTests
         Assert.NotEqual("calsaTec page", control.Decrypt(secret, "87654321"))
     End Sub
 
-    <Fact>
-    Public Sub SelectPlaysTheSelectSoundThroughThePageStart()
-        Dim host As New Process
-        host.StartInfo = New ProcessStartInfo("mono", "PageHost.exe page.xhtml") With {
+    ''' <summary>The page started as a user starts it, with this registry folder and proxy setting.</summary>
+    Private Function StartPageHost(ByVal registry As String, ByVal proxy As String) As Process
+        Dim info As New ProcessStartInfo("mono", "PageHost.exe page.xhtml") With {
             .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory,
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
-        host.Start()
+        info.EnvironmentVariables("MONO_REGISTRY_PATH") = registry
+        info.EnvironmentVariables("http_proxy") = proxy
+        Return Process.Start(info)
+    End Function
+
+    <Fact>
+    Public Sub FocusAndSelectPlayThePageSoundsThroughThePageStart()
+        Dim host As Process = StartPageHost(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH"), Environment.GetEnvironmentVariable("http_proxy"))
         host.StandardInput.WriteLine("KeyDown 13")
         host.StandardInput.Close()
         Dim printed As String = host.StandardOutput.ReadToEnd()
         host.WaitForExit()
+        Assert.Contains("sounds/focus.wav flags 0x20001", printed)
         Assert.Contains("sounds/select.wav flags 0x20001", printed)
         Assert.Contains("focus play class=""mcebutton mceButtonFocus""", printed)
+    End Sub
+
+    <Fact>
+    Public Sub ThePageRunsOnWhenTheUpdateCheckCannotBeMade()
+        Dim registryUnderAFile As String = Path.GetTempFileName() & "/registry"
+        Dim host As Process = StartPageHost(registryUnderAFile, Environment.GetEnvironmentVariable("http_proxy"))
+        host.StandardInput.WriteLine("KeyDown 39")
+        host.StandardInput.Close()
+        Assert.Contains("focus stop", host.StandardOutput.ReadToEnd())
+
+        host = StartPageHost(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()), "http://127.0.0.1:" & ReleaseServiceFixture.FreePort())
+        host.StandardInput.WriteLine("KeyDown 39")
+        Threading.Thread.Sleep(2000)
+        host.StandardInput.WriteLine("KeyDown 39")
+        host.StandardInput.Close()
+        Assert.Contains("focus track1", host.StandardOutput.ReadToEnd())
+        host.WaitForExit()
+        Assert.Equal(0, host.ExitCode)
     End Sub
 
 End Class

@@ -15,16 +15,21 @@ Public Class ReleaseServiceFixture
 
     Public Sub New()
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()))
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port As Integer = FreePort()
         service = Process.Start(New ProcessStartInfo("mono", "ReleaseService.exe " & Version & " " & port) With {
             .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory, .UseShellExecute = False, .RedirectStandardOutput = True})
         service.StandardOutput.ReadLine()
         WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & port)
         Environment.SetEnvironmentVariable("http_proxy", "http://127.0.0.1:" & port)
     End Sub
+
+    ''' <summary>A port of this machine that nothing listens on.</summary>
+    Public Shared Function FreePort() As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         service.Kill()

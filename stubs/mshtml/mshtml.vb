@@ -15,14 +15,6 @@ Public Interface IHTMLEventObj
     Property cancelBubble As Boolean
 End Interface
 
-Public Interface IHTMLElement2
-    ReadOnly Property id As String
-    Property className As String
-    ReadOnly Property mceSelected As Object
-    Function getAttribute(ByVal name As String) As Object
-    Sub setAttribute(ByVal name As String, ByVal value As Object)
-End Interface
-
 Public Class HTMLWindow
     Implements IHTMLWindow2
 
@@ -149,8 +141,6 @@ Public Class HTMLEventObj
 End Class
 
 Public Class HTMLElement
-    Implements IHTMLElement2
-
     Private ReadOnly page As HTMLDocument
     Private ReadOnly node As XmlElement
 
@@ -167,13 +157,13 @@ Public Class HTMLElement
     End Function
 
     ''' <summary>An attribute's value, its name read case-insensitively; DBNull when it is missing.</summary>
-    Public Function getAttribute(ByVal name As String) As Object Implements IHTMLElement2.getAttribute
+    Public Function getAttribute(ByVal name As String) As Object
         Dim attribute As XmlAttribute = FindAttribute(name)
         If attribute Is Nothing Then Return DBNull.Value
         Return attribute.Value
     End Function
 
-    Public Sub setAttribute(ByVal name As String, ByVal value As Object) Implements IHTMLElement2.setAttribute
+    Public Sub setAttribute(ByVal name As String, ByVal value As Object)
         Dim attribute As XmlAttribute = FindAttribute(name)
         If attribute Is Nothing Then
             node.SetAttribute(name, value)
@@ -182,13 +172,13 @@ Public Class HTMLElement
         End If
     End Sub
 
-    Public ReadOnly Property id As String Implements IHTMLElement2.id
+    Public ReadOnly Property id As String
         Get
             Return node.GetAttribute("id")
         End Get
     End Property
 
-    Public Property className As String Implements IHTMLElement2.className
+    Public Property className As String
         Get
             Return node.GetAttribute("class")
         End Get
@@ -198,7 +188,7 @@ Public Class HTMLElement
     End Property
 
     ''' <summary>The mceselected attribute read as an expando property.</summary>
-    Public ReadOnly Property mceSelected As Object Implements IHTMLElement2.mceSelected
+    Public ReadOnly Property mceSelected As Object
         Get
             Return getAttribute("mceselected")
         End Get
@@ -300,12 +290,6 @@ Public Class HTMLStyle
         If properties.ContainsKey(name) Then Return properties(name)
         Return DBNull.Value
     End Function
-
-    Public ReadOnly Property pixelLeft As Integer
-        Get
-            Return Pixels("left")
-        End Get
-    End Property
 
     Friend Function Pixels(ByVal name As String) As Integer
         If properties.ContainsKey(name) Then Return Val(properties(name))
