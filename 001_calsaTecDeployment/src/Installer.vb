@@ -91,14 +91,13 @@ Public Class Installer1
         sw.WriteLine("</application>")
         sw.Close()
 
-        Dim strDoc As String = strWhere + "calsaTec.mcl"
         'SHAddToRecentDocs will add the application to the user's Start menu
         Try
             ' The shell returns nothing. Success only shows as a link appearing in the Recent
             ' folder.
-            SHAddToRecentDocs(3, strDoc)
+            SHAddToRecentDocs(3, strWhere + "calsaTec.mcl")
             SHAddToRecentDocs(3, strWhere + "calsaTec-news.mcl")
-        Catch caught As Exception
+        Catch
 
         End Try
 
@@ -150,8 +149,5 @@ Public Class Installer1
 
 
 #End Region
-
-End Class
-Public Class SetupPlaceholder
 
 End Class
