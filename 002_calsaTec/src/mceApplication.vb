@@ -74,7 +74,7 @@ Public Class mceApplication : Implements IObjectSafety
 
 #Region "External sound support"
 
-    Private Declare Auto Function PlaySound Lib "winmm.dll" (ByVal ByVallpszSoundName As String, ByVal hModule As Integer, ByVal dwFlags As Integer) As Integer
+    Private Declare Auto Function PlaySound Lib "winmm.dll" (ByVal lpszSoundName As String, ByVal hModule As Integer, ByVal dwFlags As Integer) As Integer
 
 #End Region
 
@@ -273,7 +273,7 @@ Public Class mceApplication : Implements IObjectSafety
             mce_DrawFocus((mce_defaultfocus))
         End If
 
-        Dim d As Object
+        Dim LastTimeChecked As Object
 
         ' Check for updates once a day if user is connected to the internet and may write the machine's settings
         Try
@@ -286,9 +286,9 @@ Public Class mceApplication : Implements IObjectSafety
         Catch
             Exit Sub
         End Try
-        d = RegKey.GetValue("LastTimeChecked", Now.AddDays(-2))
+        LastTimeChecked = RegKey.GetValue("LastTimeChecked", Now.AddDays(-2))
 
-        If d < Now.AddDays(-1) Then
+        If LastTimeChecked < Now.AddDays(-1) Then
             RegKey.SetValue("LastTimeChecked", Now())
             Dim callback As New AsyncCallback(AddressOf Me.ServiceCallback)
 
@@ -717,10 +717,10 @@ mce_ErrHandler:
         Return runner
     End Function
     Private Sub mce_SpinnerSpin2(ByRef element As String, ByRef direction As String)
-        Dim element2
-        element2 = mce_focusElement
+        Dim focusElementid
+        focusElementid = mce_focusElement
         Dim ctrlGroup As String
-        With mceWindow.document.all.item(element2)
+        With mceWindow.document.all.item(focusElementid)
             ctrlGroup = NotNull(.getAttribute("group"))
         End With
         Select Case ctrlGroup 'If we are not focused on a spinner return now
@@ -729,9 +729,9 @@ mce_ErrHandler:
             Case Else
                 Select Case ctrlGroup  'Check to see if the spinner is currently focused on is the correct one
                     Case NotNull(mceWindow.document.all.item(element).getAttribute("attach"))
-                        Dim i, ii, newElementIndex
+                        Dim i, ii, newElement
                         For i = 0 To mceWindow.document.all.length - 1
-                            If NotNull(mceWindow.document.all.item(i).id) = element2 Then
+                            If NotNull(mceWindow.document.all.item(i).id) = focusElementid Then
                                 Exit For
                             End If
                         Next
@@ -739,22 +739,22 @@ mce_ErrHandler:
                             Case "down"
                                 For ii = i + 1 To mceWindow.document.all.length - 1
                                     If NotNull(mceWindow.document.all.item(ii).getattribute("group")) = ctrlGroup Then
-                                        newElementIndex = NotNull(mceWindow.document.all.item(ii).id)
+                                        newElement = NotNull(mceWindow.document.all.item(ii).id)
                                         Exit For
                                     End If
                                 Next
                             Case "up"
                                 For ii = i - 1 To 0 Step -1
                                     If NotNull(mceWindow.document.all.item(ii).getattribute("group")) = ctrlGroup Then
-                                        newElementIndex = NotNull(mceWindow.document.all.item(ii).id)
+                                        newElement = NotNull(mceWindow.document.all.item(ii).id)
                                         Exit For
                                     End If
                                 Next
                         End Select
-                        If newElementIndex = "" Then
+                        If newElement = "" Then
                             Exit Sub
                         End If
-                        mce_DrawFocus((newElementIndex))
+                        mce_DrawFocus((newElement))
                 End Select
         End Select
     End Sub
@@ -763,10 +763,10 @@ mce_ErrHandler:
         On Error GoTo mce_ErrHandler
         '</ctr.calsaTecRemove>
 
-        Dim element2
-        element2 = mce_focusElement
+        Dim focusElementid
+        focusElementid = mce_focusElement
         Dim ctrlGroup As String
-        With mceWindow.document.all.item(element2)
+        With mceWindow.document.all.item(focusElementid)
             ctrlGroup = NotNull(.getAttribute("group"))
         End With
         Select Case ctrlGroup 'If we are not focused on a spinner return now
@@ -776,7 +776,7 @@ mce_ErrHandler:
                 Select Case ctrlGroup  'Check to see if the spinner is currently focused on is the correct one
 
                     Case NotNull(mceWindow.document.all.item(element).getAttribute("attach"))
-                        Dim newElement = mce_ScanFrom(element2, direction)
+                        Dim newElement = mce_ScanFrom(focusElementid, direction)
                         If newElement = "" Then
                             Exit Sub
                         End If
